@@ -12,7 +12,7 @@ Partial Public Class Form1
     Private Declare Auto Function b32GetBPP Lib "32dib32stdcall.dll" (ByVal hBmp As IntPtr) As Integer
     Private Declare Auto Function b32GetBits Lib "32dib32stdcall.dll" (ByVal hBmp As IntPtr) As IntPtr
     Private Declare Auto Function b32New Lib "32dib32stdcall.dll" (ByVal width As Integer, ByVal height As Integer) As IntPtr
-    Private Declare Auto Function b32Load Lib "32dib32stdcall.dll" (ByRef filename As String, Optional ByVal x As Integer = 0, Optional ByVal y As Integer = 0, Optional ByVal width As Integer = 0, Optional ByVal height As Integer = 0) As IntPtr
+    Private Declare Auto Function b32Load Lib "32dib32stdcall.dll" (ByVal filename As String, Optional ByVal x As Integer = 0, Optional ByVal y As Integer = 0, Optional ByVal width As Integer = 0, Optional ByVal height As Integer = 0) As IntPtr
     Private Declare Auto Function b32Reload Lib "32dib32stdcall.dll" (ByVal hBmp As IntPtr, ByRef filename As String, Optional ByVal x As Integer = 0, Optional ByVal y As Integer = 0, Optional ByVal width As Integer = 0, Optional ByVal height As Integer = 0) As Boolean
     Private Declare Auto Function b32Get32bppDIB Lib "32dib32stdcall.dll" (ByVal hBmp As IntPtr, Optional ByVal x As Integer = 0, Optional ByVal y As Integer = 0, Optional ByVal width As Integer = 0, Optional ByVal height As Integer = 0) As IntPtr
     Private Declare Auto Function b32Draw Lib "32dib32stdcall.dll" (ByVal hBmpDst As IntPtr, ByVal xDst As Integer, ByVal yDst As Integer, ByVal hBmpSrc As IntPtr, Optional ByVal xSrc As Integer = 0, Optional ByVal ySrc As Integer = 0, Optional ByVal width As Integer = 0, Optional ByVal height As Integer = 0) As Boolean
@@ -31,8 +31,8 @@ Partial Public Class Form1
     Private Declare Auto Function b32ChangeAlpha Lib "32dib32stdcall.dll" (ByVal hBmp As IntPtr, ByVal alpha As Byte, Optional ByVal x As Integer = 0, Optional ByVal y As Integer = 0, Optional ByVal width As Integer = 0, Optional ByVal height As Integer = 0) As Boolean
     Private Declare Auto Function b32Monotone Lib "32dib32stdcall.dll" (ByVal hBmp As IntPtr, Optional ByVal x As Integer = 0, Optional ByVal y As Integer = 0, Optional ByVal width As Integer = 0, Optional ByVal height As Integer = 0) As Boolean
     Private Declare Auto Function b32Hue Lib "32dib32stdcall.dll" (ByVal hBmp As IntPtr, ByVal hue As Integer, Optional ByVal x As Integer = 0, Optional ByVal y As Integer = 0, Optional ByVal width As Integer = 0, Optional ByVal height As Integer = 0) As Boolean
-    Private Declare Auto Sub b32SetFont Lib "32dib32stdcall.dll" (ByRef strFontName As String, ByVal iWeight As Integer, ByVal iCharSet As Integer, ByVal iPitchAndFamily As Integer, ByVal iQuality As Integer, Optional ByVal bItalic As Byte = 0, Optional ByVal bUnderline As Byte = 0, Optional ByVal bStrikeOut As Byte = 0)
-    Private Declare Auto Function b32DrawFont Lib "32dib32stdcall.dll" (ByVal hBmp As IntPtr, ByRef str As String, ByVal size As Integer, ByVal x As Integer, ByVal y As Integer, ByVal red As Byte, ByVal green As Byte, ByVal blue As Byte) As Boolean
+    Private Declare Auto Sub b32SetFont Lib "32dib32stdcall.dll" (ByVal strFontName As String, ByVal iWeight As Integer, ByVal iCharSet As Integer, ByVal iPitchAndFamily As Integer, ByVal iQuality As Integer, Optional ByVal bItalic As Byte = 0, Optional ByVal bUnderline As Byte = 0, Optional ByVal bStrikeOut As Byte = 0)
+    Private Declare Auto Function b32DrawFont Lib "32dib32stdcall.dll" (ByVal hBmp As IntPtr, ByVal str As String, ByVal size As Integer, ByVal x As Integer, ByVal y As Integer, ByVal red As Byte, ByVal green As Byte, ByVal blue As Byte) As Boolean
     Private Declare Auto Function b32DrawFontDC Lib "32dib32stdcall.dll" (ByVal hDC As IntPtr, ByRef str As String, ByVal size As Integer, ByVal x As Integer, ByVal y As Integer, ByVal red As Byte, ByVal green As Byte, ByVal blue As Byte) As Boolean
 
     Private Sub Draw1()
@@ -107,6 +107,7 @@ Partial Public Class Form1
         b32Delete(hBmpMem)
         b32Delete(hBmpTrgt)
         b32Delete(hBmpStar)
+        g.ReleaseHdc(hDC)
         g.Dispose()
     End Sub
 
