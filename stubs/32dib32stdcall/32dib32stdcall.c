@@ -107,10 +107,12 @@ void *b32Load(const char *filename, int x, int y, int width, int height)
     FILE *f = fopen(filename, "rb");
     unsigned char head[54], *data;
     B32 file = {0}, *b = NULL;
-    int bytes, stride, r, c;
+    int bytes, stride, topDown, r, c;
     if (!f) return NULL;
     if (fread(head, 1, 54, f) != 54 || memcmp(head, "BM", 2) != 0) { fclose(f); return NULL; }
     file.width = (int)le(head + 18, 4);
+    /* A negative height in the file means its rows run from the top. */
+    topDown = (int)le(head + 22, 4) < 0;
     file.height = abs((int)le(head + 22, 4));
     bytes = (int)le(head + 28, 2) / 8;
     stride = (file.width * bytes + 3) & ~3;
@@ -123,8 +125,7 @@ void *b32Load(const char *filename, int x, int y, int width, int height)
     if (fread(data, stride, file.height, f) == (size_t)file.height) {
         b = b32New(width, height);
         for (r = 0; r < height; r++) {
-            /* A negative height in the file means its rows run from the top. */
-            int row = (int)le(head + 22, 4) < 0 ? y + r : file.height - 1 - (y + r);
+            int row = topDown ? y + r : file.height - 1 - (y + r);
             const unsigned char *s = data + (size_t)row * stride + (size_t)x * bytes;
             for (c = 0; c < width; c++, s += bytes) {
                 unsigned char *d = pixel(b, c, r);
@@ -217,6 +218,7 @@ int b32DrawFont(B32 *b, const char *str, int size, int x, int y, unsigned char r
     cairo_t *cr;
     PangoLayout *layout;
     PangoAttrList *attrs;
+    const unsigned char *data;
     int r, c;
     if (!b || !font) return 0;
     mask = cairo_image_surface_create(CAIRO_FORMAT_A8, b->width, b->height);
@@ -232,8 +234,9 @@ int b32DrawFont(B32 *b, const char *str, int size, int x, int y, unsigned char r
     cairo_move_to(cr, x, y);
     pango_cairo_show_layout(cr, layout);
     cairo_surface_flush(mask);
+    data = cairo_image_surface_get_data(mask);
     for (r = 0; r < b->height; r++) {
-        const unsigned char *coverage = cairo_image_surface_get_data(mask) + r * cairo_image_surface_get_stride(mask);
+        const unsigned char *coverage = data + r * cairo_image_surface_get_stride(mask);
         for (c = 0; c < b->width; c++)
             if (coverage[c]) blend(pixel(b, c, r), blue, green, red, coverage[c]);
     }
