@@ -45,8 +45,7 @@ Partial Public Class Form1
         Dim h As Integer
         ' The Graphics is built from the form's window handle, so all output lands on the form's
         ' client area.
-        Dim hbmp As IntPtr = Me.Handle
-        g = Graphics.FromHwnd(CType(hbmp, IntPtr))
+        g = Graphics.FromHwnd(Me.Handle)
         hDC = g.GetHdc
         ' Scratch 300x100 layer that receives the translucent fill and the text before it is
         ' composited onto the background.
